@@ -145,6 +145,7 @@ Public Class DriveIconHistory
 
         appRoot = Nothing
         settingXml.Save(historyXmlFilePath)
+        ret = True
 
         Return ret
     End Function
