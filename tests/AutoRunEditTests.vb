@@ -48,4 +48,18 @@ Public Class AutoRunEditTests
         Assert.True(edit.HideAutoRunInf())
         Assert.Equal(FileAttributes.Normal, File.GetAttributes(AutoRunInf))
     End Sub
+
+    <Fact>
+    Public Sub HelperProgramWritesTheIcon()
+        Dim edit As New AutoRunEdit(Folder)
+        Assert.True(edit.SetIconToAutoRunInfOnSuperUser("E:\Icons\Talnotra.net\DriveIconChanger\a.ico,0"))
+        Assert.Equal("Icons\Talnotra.net\DriveIconChanger\a.ico,0", edit.GetIconFromAutoRunInf().Value)
+    End Sub
+
+    <Fact>
+    Public Sub HelperProgramRefreshLeavesAutoRunInf()
+        File.WriteAllText(AutoRunInf, "[autorun]" & vbCrLf & "icon=a.ico" & vbCrLf)
+        Assert.True(New AutoRunEdit(Folder).RefreshExplererOnSuperUser())
+        Assert.Equal("[autorun]" & vbCrLf & "icon=a.ico" & vbCrLf, File.ReadAllText(AutoRunInf))
+    End Sub
 End Class
