@@ -224,7 +224,8 @@ Public Class AutoRunEdit
     ''' <remarks></remarks>
     Public Function SetIconToAutoRunInf(Optional ByRef iconFileInfo As FileInfo = Nothing, Optional ByRef retResultWriteIni As IniFileApi.ResultWriteIniFileValue = Nothing) As Boolean
 
-        If isReadyChangeIcon = True Then
+        ' With no icon file given, nothing is written and False comes back.
+        If isReadyChangeIcon = True AndAlso iconFileInfo IsNot Nothing Then
 
             Dim iconPathValue As New DriveIconHistory.AutorunInfValue
             iconPathValue.IconPath = iconFileInfo.FullName

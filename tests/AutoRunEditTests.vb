@@ -34,6 +34,9 @@ Public Class AutoRunEditTests
         Assert.True(edit.SetIconToAutoRunInf(New DriveIconHistory.AutorunInfValue With {.IconPath = "E:\Icons\b.ico,2"}))
         Assert.Equal("Icons\b.ico,2", edit.GetIconFromAutoRunInf().Value)
         Assert.Equal({"[AutoRun]", "label=Mine", "icon=""Icons\b.ico,2""", "", "[Other]", "icon=x"}, File.ReadAllLines(AutoRunInf))
+
+        Assert.False(edit.SetIconToAutoRunInf())
+        Assert.Equal("Icons\b.ico,2", edit.GetIconFromAutoRunInf().Value)
     End Sub
 
     <Fact>
