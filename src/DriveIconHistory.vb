@@ -25,7 +25,7 @@ Public Class DriveIconHistory
         driveDirInfo = targetDriveDirInfo
         ' The history file sits in the same icon folder that IconCopy fills, under the given
         ' directory rather than its root.
-        historyXmlFilePath = Path.Combine(Path.Combine(driveDirInfo.FullName, "Icons\Talnotra.net\DriveIconChanger"), HistoryXmlFileName)
+        historyXmlFilePath = Path.Combine(Path.Combine(driveDirInfo.FullName, CommonConsts.IconPlaceDriveIconChangeDirectiry), HistoryXmlFileName)
         If File.Exists(historyXmlFilePath) Then
             Try
                 settingXml = XDocument.Load(historyXmlFilePath)
@@ -222,7 +222,7 @@ Public Class DriveIconHistory
     Public Shared Function IsThisApplicationSetPath(ByVal autoruninfIconValue As String) As Boolean
         ' Case-insensitive and relative only: a drive letter or quotes make it fail. For example,
         ' icons\talnotra.net\driveiconchanger\x.ico,0 matches, but ...\x.ico,1 does not.
-        Return autoruninfIconValue.ToLower Like ("Icons\Talnotra.net\DriveIconChanger".ToLower & "\*.ico,0")
+        Return autoruninfIconValue.ToLower Like (CommonConsts.IconPlaceDriveIconChangeDirectiry.ToLower & "\*.ico,0")
     End Function
 
 #End Region

@@ -11,7 +11,7 @@ Public Class IconCopy
     Public Shared Function Copy(ByRef iconFile As FileInfo, ByRef copyTo As DirectoryInfo) As String
         CreateIconPlaceFolder(copyTo.Root.FullName)
 
-        Dim ipFolderPath As String = Path.Combine(copyTo.Root.FullName, "Icons\Talnotra.net\DriveIconChanger")
+        Dim ipFolderPath As String = Path.Combine(copyTo.Root.FullName, CommonConsts.IconPlaceDriveIconChangeDirectiry)
         Dim copyToPath As String = Path.Combine(ipFolderPath, iconFile.Name)
         Try
             File.Copy(iconFile.FullName, copyToPath, True)
@@ -26,7 +26,7 @@ Public Class IconCopy
     ''' the file is missing, differs, or cannot be read.
     ''' </summary>
     Public Shared Function Verify(ByRef iconFile As FileInfo, ByRef copyTo As DirectoryInfo) As String
-        Dim ipFolderPath As String = Path.Combine(copyTo.Root.FullName, "Icons\Talnotra.net\DriveIconChanger")
+        Dim ipFolderPath As String = Path.Combine(copyTo.Root.FullName, CommonConsts.IconPlaceDriveIconChangeDirectiry)
         Dim copyToPath As String = Path.Combine(ipFolderPath, iconFile.Name)
 
         Try
@@ -52,11 +52,11 @@ Public Class IconCopy
     ''' Copy does not check the result.
     ''' </summary>
     Private Shared Function CreateIconPlaceFolder(ByVal changeIconDriveRootPath As String) As Boolean
-        Dim ipFolderPath As String = Path.Combine(changeIconDriveRootPath, "Icons\Talnotra.net\DriveIconChanger")
+        Dim ipFolderPath As String = Path.Combine(changeIconDriveRootPath, CommonConsts.IconPlaceDriveIconChangeDirectiry)
         If Directory.Exists(ipFolderPath) = False Then
             Try
-                Dim IconsFolder As Boolean = Directory.Exists(Path.Combine(changeIconDriveRootPath, "Icons"))
-                Dim TalnotraNetFolder As Boolean = Directory.Exists(Path.Combine(changeIconDriveRootPath, "Icons\Talnotra.net"))
+                Dim IconsFolder As Boolean = Directory.Exists(Path.Combine(changeIconDriveRootPath, CommonConsts.IconPlaceRootDirectory))
+                Dim TalnotraNetFolder As Boolean = Directory.Exists(Path.Combine(changeIconDriveRootPath, CommonConsts.IconPlaceTalnotraDirectory))
                 Dim ipFolderWasExists As Boolean = Directory.Exists(ipFolderPath)
                 '作成
                 Dim ipDirInfo As DirectoryInfo = Directory.CreateDirectory(ipFolderPath)
